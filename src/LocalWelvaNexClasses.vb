@@ -351,6 +351,8 @@ Public Module LocalWelvaNexClasses
     ''' numeric.
     ''' </summary>
     Friend Class PPMS : Inherits LocalWelvaNex
+        ' The separator of the fields in the instrument's text replies.
+        Private Const COMMA As String = ","
 
         Public Sub New()
             MyBase.New("QD.MULTIVU.PPMS.1")

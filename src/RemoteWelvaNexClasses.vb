@@ -367,7 +367,7 @@ Friend Module RemoteWelvaNexClasses
         End Sub
 
         Public Overrides Function SetField(ByVal Field As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
-            If Mode = FieldMode.Unknown Then
+            If Mode = FieldMode.Persistent Then
                 Mode = FieldMode.Driven
             End If
             Return MyBase.SetField(Field, Rate, Approach, Mode)
@@ -381,7 +381,7 @@ Friend Module RemoteWelvaNexClasses
         End Sub
 
         Public Overrides Function SetField(ByVal Field As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
-            If Mode = FieldMode.Unknown Then
+            If Mode = FieldMode.Persistent Then
                 Mode = FieldMode.Driven
             End If
             Return MyBase.SetField(Field, Rate, Approach, Mode)
@@ -395,14 +395,14 @@ Friend Module RemoteWelvaNexClasses
         End Sub
 
         Public Overrides Function SetField(ByVal Field As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
-            If Mode = FieldMode.Unknown Then
+            If Mode = FieldMode.Persistent Then
                 Mode = FieldMode.Driven
             End If
             Return MyBase.SetField(Field, Rate, Approach, Mode)
         End Function
 
         Public Overrides Function SetFieldCartesian(ByVal fieldX As Double, ByVal fieldY As Double, ByVal fieldZ As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
-            If Mode = FieldMode.Unknown Then
+            If Mode = FieldMode.Persistent Then
                 Mode = FieldMode.Driven
             End If
 
@@ -410,7 +410,7 @@ Friend Module RemoteWelvaNexClasses
         End Function
 
         Public Overrides Function SetFieldSpherical(ByVal fieldMag As Double, ByVal theta As Double, ByVal phi As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
-            If Mode = FieldMode.Unknown Then
+            If Mode = FieldMode.Persistent Then
                 Mode = FieldMode.Driven
             End If
             Return MyBase.SetFieldSpherical(fieldMag,

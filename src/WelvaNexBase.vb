@@ -12,6 +12,7 @@ Public MustInherit Class WelvaNexBase
         DynaCool = 2
         SVSM = 3
         OptiCool = 4
+        MPMS = 4121982
     End Enum
 
     Public Enum TemperatureApproach
@@ -140,6 +141,35 @@ Public MustInherit Class WelvaNexBase
     ''' </summary>
     Public Overridable Function GetPPMSItem(ByVal Channel As Integer, ByRef Result As Double, ByVal Fast As Boolean) As Integer
         Result = Double.NaN
+        Return 1
+    End Function
+
+    ''' <summary>
+    ''' The vector field and cryostat calls in their base versions report NaN and return 1, like
+    ''' GetPPMSItem. Instruments that support them override them.
+    ''' </summary>
+    Public Overridable Function SetFieldCartesian(ByVal fieldX As Double, ByVal fieldY As Double, ByVal fieldZ As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
+        Return 1
+    End Function
+    Public Overridable Function SetFieldSpherical(ByVal fieldMag As Double, ByVal theta As Double, ByVal phi As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
+        Return 1
+    End Function
+    Public Overridable Function GetFieldCartesian(ByRef fieldX As Double, ByRef fieldY As Double, ByRef fieldZ As Double, ByRef Status As FieldStatus) As Integer
+        fieldX = Double.NaN
+        fieldY = Double.NaN
+        fieldZ = Double.NaN
+        Return 1
+    End Function
+    Public Overridable Function GetFieldSpherical(ByRef fieldMag As Double, ByRef theta As Double, ByRef phi As Double, ByRef Status As FieldStatus) As Integer
+        fieldMag = Double.NaN
+        theta = Double.NaN
+        phi = Double.NaN
+        Return 1
+    End Function
+    Public Overridable Function SetCryostat(ByVal Code As Integer) As Integer
+        Return 1
+    End Function
+    Public Overridable Function GetCryostat(ByRef Status As Integer) As Integer
         Return 1
     End Function
 

@@ -25,8 +25,7 @@ Public Class WelvaNexFactory
                 Case WelvaNexType.DynaCool : Return New DynaCool
                 Case WelvaNexType.SVSM : Return New SVSM
                 Case WelvaNexType.OptiCool : Return New OptiCool
-                ' This value is not a declared WelvaNexType member, so a caller reaches
-                ' MPMS only by passing the number cast to the enum.
+                ' 4121982 is WelvaNexType.MPMS.
                 Case 4121982 : Return New MPMS
                 Case Else : Return New PPMS
             End Select

@@ -83,6 +83,8 @@ Namespace PelroZo.WelvaNexServer
         SVSM = 3
         <System.Runtime.Serialization.EnumMemberAttribute()>
         OptiCool = 4
+        <System.Runtime.Serialization.EnumMemberAttribute()>
+        MPMS = 4121982
     End Enum
 
     ''' <summary>
@@ -119,6 +121,13 @@ Namespace PelroZo.WelvaNexServer
         <System.Runtime.Serialization.EnumMemberAttribute()>
         Bin = 12
     End Enum
+
+    ''' <summary>
+    ''' The detail of the fault ReadSDO declares; the fault's reason carries the CAN error text.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContractAttribute(Name:="CANFault", [Namespace]:="http://schemas.datacontract.org/2004/07/PelroZo.WelvaNexServer")>
+    Public Class CANFault
+    End Class
 
 End Namespace
 
