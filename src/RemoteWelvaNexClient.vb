@@ -23,6 +23,16 @@ Public Class RemoteWelvaNexClient
         End Try
     End Function
 
+    ' Under Mono the server never answers the close of a duplex session, so a close that gets no
+    ' answer within a second ends the session at once; either way the factory is let go.
+    Public Shadows Sub Close()
+        Try
+            InnerChannel.Close(TimeSpan.FromSeconds(1))
+        Catch ex As TimeoutException
+        End Try
+        Abort()
+    End Sub
+
     Public Function SetMultiVuType(ByVal IntrumentType As WelvaNexBaseWelvaNexType) As Integer Implements IRemoteWelvaNex.SetMultiVuType
         Return Channel.SetMultiVuType(IntrumentType)
     End Function
