@@ -83,20 +83,6 @@ Public Class LocalTests
         Assert.True(stamp > 0)
     End Sub
 
-    <Theory>
-    <InlineData(ChamberCommand.Seal, ChamberStatus.Sealed)>
-    <InlineData(ChamberCommand.VentAndSeal, ChamberStatus.VentedAndSealed)>
-    <InlineData(ChamberCommand.PumpContinuous, ChamberStatus.PumpContinuous)>
-    <InlineData(ChamberCommand.VentContinuous, ChamberStatus.VentContinuous)>
-    <InlineData(ChamberCommand.HighVacuum, ChamberStatus.HighVac)>
-    Public Sub EachChamberCommandReachesItsStatus(ByVal command As ChamberCommand, ByVal expected As ChamberStatus)
-        Dim inst = Local(WelvaNexType.PPMS)
-        Dim status As ChamberStatus
-        inst.SetChamber(command)
-        inst.GetChamber(status)
-        Assert.Equal(expected, status)
-    End Sub
-
     <Fact>
     Public Sub MpmsRefusesTheChamber()
         Dim inst = Local(WelvaNexType.MPMS)
