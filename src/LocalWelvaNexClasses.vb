@@ -487,7 +487,7 @@ Public Module LocalWelvaNexClasses
             groupIn = ChannelGroup
 
             Dim args As Object() = New Object(4) {channelFlagsIn, ValueString, modeIn, groupIn, 0}
-            Dim modifiers As ParameterModifier() = New ParameterModifier(0) {New ParameterModifier(4)}
+            Dim modifiers As ParameterModifier() = New ParameterModifier(0) {New ParameterModifier(5)}
             ' Only the BStrWrapper slot is marked by-reference, and it is the only value read
             ' back after the call.
             modifiers(0)(1) = True

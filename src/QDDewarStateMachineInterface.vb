@@ -72,6 +72,7 @@ Public Class QDDewarStateMachineInterface
 
         pFunc = GetProcAddress(pDll, "fnDewarCtrl_DiagGetStatus")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnDewarCtrl_DiagGetStatus = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(DewarCtrl_DiagGetStatus))
@@ -79,12 +80,14 @@ Public Class QDDewarStateMachineInterface
 
         pFunc = GetProcAddress(pDll, "fnDewarCtrl_DiagGetPressure")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnDewarCtrl_DiagGetPressure = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(DewarCtrl_DiagGetPressure))
 
         pFunc = GetProcAddress(pDll, "fnDewarCtrl_SetChamberTargetState")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnDewarCtrl_SetChamberTargetState = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(DewarCtrl_SetChamberTargetState))

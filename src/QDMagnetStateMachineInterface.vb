@@ -69,6 +69,7 @@ Public Class QDMagnetStateMachineInterface
 
         pFunc = GetProcAddress(pDll, "fnMagnetCtrl_DiagGetStatus")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnMagnetCtrl_DiagGetStatus = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(MagnetCtrl_DiagGetStatus))
@@ -77,12 +78,14 @@ Public Class QDMagnetStateMachineInterface
         ' spelling, "Readback", not the field's "ReadBack".
         pFunc = GetProcAddress(pDll, "fnMagnetCtrl_GetFieldReadback")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnMagnetCtrl_GetFieldReadBack = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(MagnetCtrl_GetFieldReadBack))
 
         pFunc = GetProcAddress(pDll, "fnMagnetCtrl_SetFieldTarget")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnMagnetCtrl_SetFieldTarget = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(MagnetCtrl_SetFieldTarget))
@@ -90,6 +93,7 @@ Public Class QDMagnetStateMachineInterface
 
         pFunc = GetProcAddress(pDll, "fnMagnetCtrl_GetLimits")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnMagnetCtrl_GetLimits = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(MagnetCtrl_GetLimits))

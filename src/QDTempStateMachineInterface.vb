@@ -19,6 +19,7 @@ Public Class QDTempStateMachineInterface
 
         pFunc = GetProcAddress(pDll, "fnTempCtrl_GetTemperatureReadback")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         ' The delegate type must match the export's parameters and Cdecl convention, or the call
@@ -28,30 +29,35 @@ Public Class QDTempStateMachineInterface
 
         pFunc = GetProcAddress(pDll, "fnTempCtrl_DiagGetTemperature")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnTempCtrl_DiagGetTemperature = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(TempCtrl_DiagGetTemperature))
 
         pFunc = GetProcAddress(pDll, "fnTempCtrl_GetTempControlStatus")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnTempCtrl_GetTempControlStatus = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(TempCtrl_GetTempControlStatus))
 
         pFunc = GetProcAddress(pDll, "fnTempCtrl_GetTempLimits")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnTempCtrl_GetTempLimits = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(TempCtrl_GetTempLimits))
 
         pFunc = GetProcAddress(pDll, "fnTempCtrl_SetTemperatureTarget")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnTempCtrl_SetTemperatureTarget = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(TempCtrl_SetTemperatureTarget))
 
         pFunc = GetProcAddress(pDll, "fnTempCtrl_GetTemperatureTarget")
         If pFunc = IntPtr.Zero Then
+            Call FreeLibrary(pDll)
             Throw New System.MissingMethodException
         End If
         fnTempCtrl_GetTemperatureTarget = Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(pFunc, GetType(TempCtrl_GetTemperatureTarget))

@@ -74,6 +74,7 @@ Module RemoteWelvaNexClasses
                     WriteErrorMessageToLog("Connection to remote instrument server and MultiVu succeeded.")
                     Return errCode
                 Catch ex As CommunicationException
+                    Client.Abort()
                     WriteErrorMessageToLog("Connection attempt " & (i + 1) & " of " & numberOfRetries & " failed.")
                     ' The delay also runs after the final failed attempt, so the whole wait is
                     ' about numberOfRetries × RETRY_DELAY plus call time. With the default of 60
@@ -144,8 +145,8 @@ Module RemoteWelvaNexClasses
                 End If
 
                 ' The file is reopened in append mode on every message and closed straight after,
-                ' so no handle stays open between writes. If WriteLine throws, sw is left
-                ' unclosed.
+                ' so no handle stays open between writes. If WriteLine throws, sw is closed in
+                ' the Catch.
                 sw = New StreamWriter(filename, True)
                 ' The "d" and "T" formats follow the current culture, so date and time layout in
                 ' the log changes with machine settings.
@@ -153,7 +154,10 @@ Module RemoteWelvaNexClasses
                 sw.Close()
 
             Catch ex As Exception
-
+                Try
+                    sw?.Close()
+                Catch
+                End Try
             End Try
         End Sub
         ''' <summary>

@@ -54,6 +54,7 @@ Friend Module RemoteWelvaNexClasses
                     WriteErrorMessageToLog("Connection to remote instrument server and MultiVu succeeded.")
                     Return returnValue
                 Catch ex As CommunicationException
+                    Client.Abort()
                     WriteErrorMessageToLog("Connection attempt " & NumberOfTries + 1 & " of " & numberOfRetries & " failed.")
                     Thread.Sleep(RETRY_DELAY)
                     NumberOfTries += 1
@@ -94,6 +95,10 @@ Friend Module RemoteWelvaNexClasses
                 streamWriter.WriteLine(LogTime.ToString("d") & " " & LogTime.ToString("T") & ": " & msg)
                 streamWriter.Close()
             Catch ex As Exception
+                Try
+                    streamWriter?.Close()
+                Catch
+                End Try
             End Try
         End Sub
 

@@ -33,6 +33,12 @@ Public Class RemoteWelvaNexClient
         Abort()
     End Sub
 
+    ' Mono's Abort first makes the channel when there is none, and so connects again; a client
+    ' whose channel was never made lets only its factory go.
+    Public Shadows Sub Abort()
+        If State = CommunicationState.Created Then ChannelFactory.Abort() Else MyBase.Abort()
+    End Sub
+
     Public Function SetMultiVuType(ByVal IntrumentType As WelvaNexBaseWelvaNexType) As Integer Implements IRemoteWelvaNex.SetMultiVuType
         Return Channel.SetMultiVuType(IntrumentType)
     End Function

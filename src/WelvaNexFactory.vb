@@ -38,7 +38,7 @@ Public Class WelvaNexFactory
                 Case WelvaNexType.SVSM : Return New RemoteSVSM(ipAddress, portNum)
                 Case WelvaNexType.OptiCool : Return New RemoteOptiCool(ipAddress, portNum)
                 Case 4121982 : Return New RemoteMPMS(ipAddress, portNum)
-                Case Else : Return New PPMS
+                Case Else : Return New RemotePPMS(ipAddress, portNum)
             End Select
         End If
     End Function
