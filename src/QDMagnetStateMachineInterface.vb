@@ -40,7 +40,7 @@ Public Class QDMagnetStateMachineInterface
 
     Public fnMagnetCtrl_DiagGetStatus As MagnetCtrl_DiagGetStatus
     <UnmanagedFunctionPointer(CallingConvention.Cdecl)> _
-    Public Delegate Function MagnetCtrl_DiagGetStatus(ByVal subststem_no As vi_mag_subsystems_type, ByRef status As Integer, ByRef timeStamp As Double) As Integer
+    Public Delegate Function MagnetCtrl_DiagGetStatus(ByVal subsystem_no As vi_mag_subsystems_type, ByRef status As Integer, ByRef timeStamp As Double) As Integer
 
     Public fnMagnetCtrl_GetFieldReadBack As MagnetCtrl_GetFieldReadBack
     <UnmanagedFunctionPointer(CallingConvention.Cdecl)> _

@@ -30,10 +30,10 @@ Module RemoteWelvaNexClasses
         Public Const EVENT_LOG_BACKUPFILENAME As String = "Event.bak"
         Public Const EVENT_LOG_MAX_LENGTH As Long = 5000000
 
-        Public Sub New(ByVal ipAddress As String, ByVal portNum As UShort, ByVal IntrumentType As WelvaNexType)
+        Public Sub New(ByVal ipAddress As String, ByVal portNum As UShort, ByVal InstrumentType As WelvaNexType)
             _ipAddress = ipAddress
             _portNum = portNum
-            _InstrumentType = IntrumentType
+            _InstrumentType = InstrumentType
 
             ' The constructor gives up after 3 attempts and throws. This means a constructed
             ' instance always has a non-null Client, which Release and every command rely on.

@@ -18,10 +18,10 @@ Friend Module RemoteWelvaNexClasses
         Public Const EVENT_LOG_BACKUPFILENAME = "Event.bak"
         Public Const EVENT_LOG_MAX_LENGTH As Long = 5000000
 
-        Sub New(ipAddress As String, portNum As UInt16, IntrumentType As WelvaNexType)
+        Sub New(ipAddress As String, portNum As UInt16, InstrumentType As WelvaNexType)
             _ipAddress = ipAddress
             _portNum = portNum
-            _InstrumentType = IntrumentType
+            _InstrumentType = InstrumentType
             ' Connect to instrument client. 3 tries to allow time for the backend to start up.
             ConnectAndSetMultiVuTypeAndThrowExceptionOnFailure("SetMultiVuType failed", False, 3)
         End Sub

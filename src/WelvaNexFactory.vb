@@ -15,7 +15,7 @@ Public Class WelvaNexFactory
     ''' </summary>
     Public Overloads Shared Function GetWelvaNex(InstrumentType As WelvaNexBase.WelvaNexType, Remote As Boolean,
                                                      Optional ByVal ipAddress As String = "127.0.0.1",
-                                                     Optional ByVal portNum As UInt16 = 11000) As WelvaNexBase
+                                                     Optional ByVal portNum As UInt16 = DEFAULT_PORT_NUMBER) As WelvaNexBase
         If Not Remote Then
             ' An unrecognised type on the local path falls back to a PPMS.
             Select Case InstrumentType
@@ -25,8 +25,7 @@ Public Class WelvaNexFactory
                 Case WelvaNexType.DynaCool : Return New DynaCool
                 Case WelvaNexType.SVSM : Return New SVSM
                 Case WelvaNexType.OptiCool : Return New OptiCool
-                ' 4121982 is WelvaNexType.MPMS.
-                Case 4121982 : Return New MPMS
+                Case WelvaNexType.MPMS : Return New MPMS
                 Case Else : Return New PPMS
             End Select
         Else
@@ -37,7 +36,7 @@ Public Class WelvaNexFactory
                 Case WelvaNexType.DynaCool : Return New RemoteDynaCool(ipAddress, portNum)
                 Case WelvaNexType.SVSM : Return New RemoteSVSM(ipAddress, portNum)
                 Case WelvaNexType.OptiCool : Return New RemoteOptiCool(ipAddress, portNum)
-                Case 4121982 : Return New RemoteMPMS(ipAddress, portNum)
+                Case WelvaNexType.MPMS : Return New RemoteMPMS(ipAddress, portNum)
                 Case Else : Return New RemotePPMS(ipAddress, portNum)
             End Select
         End If
