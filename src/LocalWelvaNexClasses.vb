@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports PelroZo.WelvaNex.CustomEventArgs
 
 ' OLEException is thrown when the COM server cannot be created
 Public Module LocalWelvaNexClasses
@@ -90,7 +89,6 @@ Public Module LocalWelvaNexClasses
         ''' </summary>
         Public Sub New(ByVal classID As String)
             MyBase.New()
-            MultiVu = New Object
             Try
                 MultiVu = CreateObject(classID)
             Catch ex As Exception
@@ -187,12 +185,11 @@ Public Module LocalWelvaNexClasses
                 modifiers(0)(0) = False
                 modifiers(0)(1) = True
                 modifiers(0)(2) = True
-                Dim temp As Integer = CInt(MultiVu.GetType().InvokeMember("GetPosition", System.Reflection.BindingFlags.InvokeMethod, _
+                result = CInt(MultiVu.GetType().InvokeMember("GetPosition", System.Reflection.BindingFlags.InvokeMethod, _
                             Nothing, MultiVu, args, _
                             modifiers, Nothing, Nothing))
                 Position = CDbl(args(1))
                 Status = CInt(args(2))
-                result = temp
             Catch e As System.Runtime.InteropServices.COMException
                 result = 1
             End Try
@@ -454,7 +451,7 @@ Public Module LocalWelvaNexClasses
             ' up in args(1), never in bstrComma.
             Dim ValueString As System.Runtime.InteropServices.BStrWrapper = New System.Runtime.InteropServices.BStrWrapper(bstrComma)
 
-            Dim modeIn, groupIn As Integer
+            Dim modeIn As Integer
             If Fast Then
                 modeIn = 1
             Else
@@ -484,9 +481,8 @@ Public Module LocalWelvaNexClasses
             Else
                 channelFlagsIn = CInt(2 ^ BitIndex)
             End If
-            groupIn = ChannelGroup
 
-            Dim args As Object() = New Object(4) {channelFlagsIn, ValueString, modeIn, groupIn, 0}
+            Dim args As Object() = New Object(4) {channelFlagsIn, ValueString, modeIn, ChannelGroup, 0}
             Dim modifiers As ParameterModifier() = New ParameterModifier(0) {New ParameterModifier(5)}
             ' Only the BStrWrapper slot is marked by-reference, and it is the only value read
             ' back after the call.
@@ -523,14 +519,13 @@ Public Module LocalWelvaNexClasses
             modifiers(0)(1) = True
             modifiers(0)(2) = True
 
-            Dim checked As Integer
-            checked = CInt(MultiVu.GetType().InvokeMember("SendPpmsCommand", System.Reflection.BindingFlags.InvokeMethod, _
+            Dim ret As Integer = CInt(MultiVu.GetType().InvokeMember("SendPpmsCommand", System.Reflection.BindingFlags.InvokeMethod, _
                         Nothing, MultiVu, args, modifiers, _
                         Nothing, Nothing))
 
             PpmsReply = CStr(args(1))
             ErrorReply = CStr(args(2))
-            Return checked
+            Return ret
         End Function
 
         Public Overrides Function GetFieldSetpoints(ByRef Field As Double, ByRef Rate As Double, ByRef Approach As Integer, ByRef Mode As Integer) As Integer

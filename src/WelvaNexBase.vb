@@ -235,30 +235,28 @@ Public MustInherit Class WelvaNexBase
     ''' </summary>
     Public Overridable Function WaitConditionReached _
         (ByVal WaitForTemperature As Boolean, ByVal WaitForField As Boolean, ByVal WaitForPosition As Boolean, ByVal WaitForChamber As Boolean) As Boolean
-        Dim status As Integer
         Dim Field, Position, Temperature As Double
         ' One Integer serves as the status for all four reads. Each comparison uses the value
         ' from the read just before it.
         Dim Stat As Integer
         Dim ConditionNotReached As Boolean = False
         If WaitForTemperature Then
-            ' The call's return code is stored but not checked. Only the status decides the
-            ' result.
-            status = GetTemperature(Temperature, Stat)
+            ' The call's return code is not checked. Only the status decides the result.
+            GetTemperature(Temperature, Stat)
             If Stat <> TemperatureStatus.Stable Then ConditionNotReached = True
         End If
         If WaitForField Then
             ' Both persistent and driven stable states count as settled.
-            status = GetField(Field, Stat)
+            GetField(Field, Stat)
             If Stat <> FieldStatus.StablePersistent And Stat <> FieldStatus.StableDriven Then ConditionNotReached = True
         End If
         If WaitForPosition Then
             ' Only the "Horizontal Rotator" axis is checked, whatever the instrument.
-            status = GetPosition("Horizontal Rotator", Position, Stat)
+            GetPosition("Horizontal Rotator", Position, Stat)
             If Stat <> PositionStatus.AtTarget Then ConditionNotReached = True
         End If
         If WaitForChamber Then
-            status = GetChamber(Stat)
+            GetChamber(Stat)
 
             ' The sealed, vacuum and continuous pump or vent states count as reached. Purging,
             ' Venting, PreHiVac, Unknown and Failure keep the wait going.

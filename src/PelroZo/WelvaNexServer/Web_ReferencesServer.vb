@@ -89,7 +89,7 @@ Namespace PelroZo.WelvaNexServer
 
     ''' <summary>
     ''' Explicit values 0 to 12 line up name for name with the implicitly numbered TCanType in
-    ''' Server/CAN.vb. The two enums must stay in step.
+    ''' CAN.vb. The two enums must stay in step.
     ''' </summary>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Runtime.Serialization", "4.0.0.0")>
     <System.Runtime.Serialization.DataContractAttribute(Name:="TCanType", [Namespace]:="http://schemas.datacontract.org/2004/07/PelroZo.WelvaNexServer")>
